@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 ''' <summary>
 ''' Patterns are split on ";" or ",", trimmed, and empty entries are dropped. Matching is ordinal,
 ''' optionally case-insensitive.
@@ -11,7 +13,7 @@ Public NotInheritable Class FileNameMatcher
         If String.IsNullOrWhiteSpace(patterns) Then
             _patterns = Array.Empty(Of String)()
         Else
-            _patterns = patterns.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+            _patterns = patterns.Split(New Char() {";"c, ","c}).Select(Function(p) p.Trim()).Where(Function(p) p.Length > 0).ToArray()
         End If
         _caseSensitive = caseSensitive
         _wildcardFallback = wildcardFallback
@@ -29,15 +31,15 @@ Public NotInheritable Class FileNameMatcher
         Dim comp = If(_caseSensitive, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
         For Each pattern In _patterns
             If pattern.Contains("*"c) OrElse pattern.Contains("?"c) Then
-                ' Wildcard pattern: match with the file system's simple expression rules.
-                If IO.Enumeration.FileSystemName.MatchesSimpleExpression(pattern.AsSpan(), fileName.AsSpan(), Not _caseSensitive) Then
+                ' Wildcard pattern: * and ? matched against the whole name.
+                If Regex.IsMatch(fileName, "^" & SearchEngine.WildcardToRegex(pattern) & "$", If(_caseSensitive, RegexOptions.None, RegexOptions.IgnoreCase)) Then
                     Return True
                 End If
             ElseIf _wildcardFallback Then
                 ' Fallback treats a plain pattern as an extension, so "txt" and ".txt" both become
                 ' "*.txt".
                 Dim p = "*." & pattern.TrimStart("."c)
-                If IO.Enumeration.FileSystemName.MatchesSimpleExpression(p.AsSpan(), fileName.AsSpan(), Not _caseSensitive) Then
+                If Regex.IsMatch(fileName, "^" & SearchEngine.WildcardToRegex(p) & "$", If(_caseSensitive, RegexOptions.None, RegexOptions.IgnoreCase)) Then
                     Return True
                 End If
             Else

@@ -5,12 +5,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class MainForm
     Inherits Form
 
-#Region "Campi"
-
-    Private Const SEE_MASK_INVOKEIDLIST As UInteger = &HCUI
-
-#End Region
-
 #Region "Menu contestuale risultati"
 
     Private Sub CreateResultsContextMenu()
@@ -135,7 +129,7 @@ Partial Public Class MainForm
         Try
             Dim pathVar = Environment.GetEnvironmentVariable("PATH")
             If pathVar IsNot Nothing Then
-                For Each dir In pathVar.Split(";"c)
+                For Each dir As String In pathVar.Split(";"c)
                     If String.IsNullOrWhiteSpace(dir) Then Continue For
                     Dim candidate As String = Nothing
                     Try
@@ -253,7 +247,7 @@ Partial Public Class MainForm
                 http.Timeout = TimeSpan.FromSeconds(30)
                 bytes = Await http.GetByteArrayAsync(UrlDownloadEseguibile)
             End Using
-            Await File.WriteAllBytesAsync(percorsoTemp, bytes)
+            File.WriteAllBytes(percorsoTemp, bytes)
         Catch ex As Exception
             Log.Write("ScaricaEInstallaAggiornamentoAsync: download fallito: " & ex.Message)
             MessageBox.Show(Me, "Download aggiornamento non riuscito:" & vbCrLf & ex.Message,

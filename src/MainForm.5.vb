@@ -88,7 +88,7 @@ Partial Public Class MainForm
                 ' block on a full output pipe.
                 Dim stdOutTask = proc.StandardOutput.ReadToEndAsync()
                 Dim stdErrTask = proc.StandardError.ReadToEndAsync()
-                Await proc.WaitForExitAsync()
+                Await Task.Run(Sub() proc.WaitForExit())
                 ' Both reads are finished here, so the Result calls below return at once.
                 Await Task.WhenAll(stdOutTask, stdErrTask)
 

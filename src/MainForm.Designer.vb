@@ -580,7 +580,6 @@ Partial Class MainForm
         ' 
         txtExt.Location = New Point(90, 108)
         txtExt.Name = "txtExt"
-        txtExt.PlaceholderText = "*.txt;*.log;*.xml  (vuoto = tutte)"
         txtExt.Size = New Size(380, 23)
         txtExt.TabIndex = 15
         tipMain.SetToolTip(txtExt, "Estensioni incluse, separate da ';' (es. *.txt;*.log).")
@@ -599,7 +598,6 @@ Partial Class MainForm
         txtExclude.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         txtExclude.Location = New Point(545, 108)
         txtExclude.Name = "txtExclude"
-        txtExclude.PlaceholderText = "*.exe;*.dll;node_modules"
         txtExclude.Size = New Size(521, 23)
         txtExclude.TabIndex = 17
         tipMain.SetToolTip(txtExclude, "Pattern nomi file/cartelle da escludere.")
@@ -620,7 +618,6 @@ Partial Class MainForm
         txtPaths.Font = New Font("Consolas", 9F)
         txtPaths.Location = New Point(90, 140)
         txtPaths.Name = "txtPaths"
-        txtPaths.PlaceholderText = "Percorsi separati da ';'  es. C:\Temp;D:\Progetti"
         txtPaths.Size = New Size(756, 22)
         txtPaths.TabIndex = 19
         tipMain.SetToolTip(txtPaths, "Percorsi ricerca separati da ';'. Supporta drag&drop.")
@@ -743,7 +740,6 @@ Partial Class MainForm
         txtSizeFrom.Enabled = False
         txtSizeFrom.Location = New Point(43, 104)
         txtSizeFrom.Name = "txtSizeFrom"
-        txtSizeFrom.PlaceholderText = "0"
         txtSizeFrom.Size = New Size(58, 23)
         txtSizeFrom.TabIndex = 7
         txtSizeFrom.TextAlign = HorizontalAlignment.Right
@@ -776,7 +772,6 @@ Partial Class MainForm
         txtSizeTo.Enabled = False
         txtSizeTo.Location = New Point(209, 104)
         txtSizeTo.Name = "txtSizeTo"
-        txtSizeTo.PlaceholderText = "0"
         txtSizeTo.Size = New Size(58, 23)
         txtSizeTo.TabIndex = 10
         txtSizeTo.TextAlign = HorizontalAlignment.Right
@@ -966,7 +961,6 @@ Partial Class MainForm
         ' folderBrowser
         ' 
         folderBrowser.Description = "Seleziona una cartella da includere nella ricerca"
-        folderBrowser.UseDescriptionForTitle = True
         ' 
         ' MainForm
         ' 

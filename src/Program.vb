@@ -54,14 +54,8 @@ Module Program
         AddHandler TaskScheduler.UnobservedTaskException, AddressOf OnUnobservedTask
 
         ' 4. Inizializza la UI
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
-        Try
-            Application.SetColorMode(SystemColorMode.Classic)
-        Catch
-        End Try
-        Application.SetDefaultFont(New Font("Segoe UI", 9.0F, FontStyle.Regular, GraphicsUnit.Point))
 
         ' 5. Avvia l'applicazione con loop protetto
         Try
@@ -188,7 +182,7 @@ Module Program
                     Using reader As New IO.StreamReader(serverPipe, Text.Encoding.UTF8, True, 4096, True)
                         Dim linea As String
                         Do
-                            linea = Await reader.ReadLineAsync(ct)
+                            linea = Await reader.ReadLineAsync()
                             If linea Is Nothing Then Exit Do
                             ' Blank lines are dropped, so empty arguments never reach the form.
                             If Not String.IsNullOrWhiteSpace(linea) Then argomenti.Add(linea)

@@ -192,7 +192,7 @@ Public NotInheritable Class SearchEngine
         End Select
     End Function
 
-    Private Shared Function WildcardToRegex(pattern As String) As String
+    Friend Shared Function WildcardToRegex(pattern As String) As String
         Dim sb As New StringBuilder()
         ' (?s) lets * span newlines. Every other character is escaped, e.g. "a*b?" gives
         ' "(?s)a.*b.".
@@ -227,14 +227,7 @@ Public NotInheritable Class SearchEngine
     ''' not deduplicated, so overlapping roots yield the same file more than once.
     ''' </summary>
     Private Iterator Function EnumerateAllFiles(options As SearchOptions, ct As CancellationToken) As IEnumerable(Of FileInfo)
-        Dim enumOptsRecursive As New EnumerationOptions With {
-            .RecurseSubdirectories = options.Recursive,
-            .IgnoreInaccessible = True,
-            .AttributesToSkip = FileAttributes.Device Or FileAttributes.Offline,
-            .MatchType = MatchType.Simple,
-            .ReturnSpecialDirectories = False,
-            .BufferSize = 65536
-        }
+        Dim enumOptsRecursive As SearchOption = If(options.Recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
 
         For Each root In options.Paths
             If ct.IsCancellationRequested Then Return

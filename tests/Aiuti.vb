@@ -1,0 +1,108 @@
+Imports System.Reflection
+
+''' <summary>Shared steps of the tests: a clean profile, the main window, modal dialogs.</summary>
+Public Module Aiuti
+
+    Public Const VersioneApp As String = "20260423.1340"
+
+    Public ReadOnly Property CartellaConfig As String
+        Get
+            Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "FileFinder")
+        End Get
+    End Property
+
+    ''' <summary>Empties the program's settings and history; with eula the agreement of this version is already accepted.</summary>
+    Public Sub ProfiloPulito(Optional eula As Boolean = True, Optional altreRighe As String = "")
+        If Directory.Exists(CartellaConfig) Then Directory.Delete(CartellaConfig, True)
+        Directory.CreateDirectory(CartellaConfig)
+        Dim righe = If(eula, "EulaAccettataVersione=" & VersioneApp & vbLf, "") & altreRighe
+        File.WriteAllText(Path.Combine(CartellaConfig, "settings.ini"), righe)
+    End Sub
+
+    Public Function CartellaTemp() As String
+        Dim d = Path.Combine(Path.GetTempPath(), "fft_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    Public Function ApriForm(ParamArray args As String()) As MainForm
+        Dim f As New MainForm(args)
+        f.Show()
+        Application.DoEvents()
+        Return f
+    End Function
+
+    Public Sub Chiudi(f As Form)
+        If f IsNot Nothing AndAlso Not f.IsDisposed Then f.Close() : f.Dispose()
+        Application.DoEvents()
+    End Sub
+
+    Public Function Attendi(condizione As Func(Of Boolean), Optional secondi As Integer = 15) As Boolean
+        Dim fine = DateTime.Now.AddSeconds(secondi)
+        Do Until condizione()
+            If DateTime.Now > fine Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+        Return True
+    End Function
+
+    Public Sub Cerca(f As MainForm)
+        f.btnSearch.PerformClick()
+        Assert.True(Attendi(Function() f.btnSearch.Enabled), "la ricerca non finisce")
+    End Sub
+
+    Public Function Campo(f As Object, nome As String) As Object
+        Return f.GetType().GetField(nome, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)
+    End Function
+
+    Public Function Chiama(f As Object, nome As String, ParamArray args As Object()) As Object
+        Try
+            Return f.GetType().GetMethod(nome, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Static).Invoke(f, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    Public Function Risultati(f As MainForm) As List(Of SearchResult)
+        Return CType(Campo(f, "_results"), List(Of SearchResult))
+    End Function
+
+    ''' <summary>
+    ''' Answers the modal windows that open while azione runs: risposta gets each one and returns
+    ''' True once it has closed it. Returns the text of the message boxes seen.
+    ''' </summary>
+    Public Function ConDialoghi(azione As Action, risposta As Func(Of Form, Boolean)) As List(Of String)
+        Dim visti As New List(Of String)
+        Dim gestiti As New HashSet(Of Form)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each fm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                   If Not fm.Modal OrElse gestiti.Contains(fm) Then Continue For
+                                   visti.Add(TestoDialogo(fm))
+                                   If risposta(fm) Then gestiti.Add(fm)
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            azione()
+        Finally
+            t.Stop() : t.Dispose()
+        End Try
+        Return visti
+    End Function
+
+    ''' <summary>The message of a MessageBox (Mono keeps it in a private field), else the form's title.</summary>
+    Public Function TestoDialogo(fm As Form) As String
+        Dim campoTesto = fm.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Return If(campoTesto Is Nothing, fm.Text, CStr(campoTesto.GetValue(fm)))
+    End Function
+
+    Public Function Rispondi(esito As DialogResult) As Func(Of Form, Boolean)
+        Return Function(fm)
+                   fm.DialogResult = esito
+                   Return True
+               End Function
+    End Function
+
+End Module
