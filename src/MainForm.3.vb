@@ -309,6 +309,8 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub ShowPreview(r As SearchResult)
+        If mnuViewPreviewHex.Checked Then ShowHexPreview(r) : Return
+        rtbPreview.ReadOnly = False
         _previewResult = r
         lblPreviewPath.Text = r.FilePath
         Dim text As String = Nothing

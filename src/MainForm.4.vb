@@ -178,7 +178,7 @@ Partial Public Class MainForm
         Try
             Using http As New Net.Http.HttpClient()
                 http.Timeout = TimeSpan.FromSeconds(8)
-                versioneRemota = Await http.GetStringAsync(UrlVersioneRemota)
+                versioneRemota = Await http.GetStringAsync(AppSettings.LoadText("UrlVersioneRemota", UrlVersioneRemota))
             End Using
         Catch ex As Exception
             Log.Write("Controllo aggiornamenti: errore rete: " & ex.Message)
@@ -245,7 +245,7 @@ Partial Public Class MainForm
         Try
             Using http As New Net.Http.HttpClient()
                 http.Timeout = TimeSpan.FromSeconds(30)
-                bytes = Await http.GetByteArrayAsync(UrlDownloadEseguibile)
+                bytes = Await http.GetByteArrayAsync(AppSettings.LoadText("UrlDownloadEseguibile", UrlDownloadEseguibile))
             End Using
             File.WriteAllBytes(percorsoTemp, bytes)
         Catch ex As Exception

@@ -101,6 +101,7 @@ Partial Public Class MainForm
         ' Background results are moved onto the UI thread in batches, at most every 100 ms.
         drainTimer.Interval = 100
         RebuildMatchStyle()
+        ThemeManager.Apply(AppSettings.LoadTheme(), Me)
         ' History must be loaded before RefreshMruCombos fills the lists from it.
         _mru = MruStore.Load()   ' carica cronologia Nome/Contenuto
         RefreshMruCombos()

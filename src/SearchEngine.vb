@@ -51,13 +51,14 @@ Public NotInheritable Class SearchEngine
         _searchStopwatch = sw
         Dim summary As New SearchSummary()
 
-        Dim contentMatcher As IContentMatcher = BuildContentMatcher(options)
-        Dim nameMatcher As New FileNameMatcher(options.FileNamePattern, options.CaseSensitive, False)
-        Dim includeMatcher As New FileNameMatcher(options.IncludeExtensions, False, True)
-        Dim excludeMatcher As New FileNameMatcher(options.ExcludePatterns, False, True)
-
         Dim progressTimer As System.Threading.Timer = Nothing
         Try
+            ' Built inside the Try, so an invalid pattern ends the search with its error.
+            Dim contentMatcher As IContentMatcher = BuildContentMatcher(options)
+            Dim nameMatcher As New FileNameMatcher(options.FileNamePattern, options.CaseSensitive, False)
+            Dim includeMatcher As New FileNameMatcher(options.IncludeExtensions, False, True)
+            Dim excludeMatcher As New FileNameMatcher(options.ExcludePatterns, False, True)
+
             ' First tick fires after 100 ms, then every 100 ms. The stopwatch is passed as state.
             progressTimer = New System.Threading.Timer(AddressOf OnProgressTick, sw, 100, 100)
 

@@ -15,7 +15,9 @@ Public Module Aiuti
     Public Sub ProfiloPulito(Optional eula As Boolean = True, Optional altreRighe As String = "")
         If Directory.Exists(CartellaConfig) Then Directory.Delete(CartellaConfig, True)
         Directory.CreateDirectory(CartellaConfig)
-        Dim righe = If(eula, "EulaAccettataVersione=" & VersioneApp & vbLf, "") & altreRighe
+        ' The update check goes to a closed port of this machine unless a test points it elsewhere.
+        Dim righe = If(eula, "EulaAccettataVersione=" & VersioneApp & vbLf, "") &
+                    "UrlVersioneRemota=http://127.0.0.1:1/versione.php" & vbLf & altreRighe
         File.WriteAllText(Path.Combine(CartellaConfig, "settings.ini"), righe)
     End Sub
 
@@ -26,6 +28,8 @@ Public Module Aiuti
     End Function
 
     Public Function ApriForm(ParamArray args As String()) As MainForm
+        ' Awaits in the form resume on this thread, as under Application.Run.
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim f As New MainForm(args)
         f.Show()
         Application.DoEvents()
@@ -72,7 +76,7 @@ Public Module Aiuti
     ''' Answers the modal windows that open while azione runs: risposta gets each one and returns
     ''' True once it has closed it. Returns the text of the message boxes seen.
     ''' </summary>
-    Public Function ConDialoghi(azione As Action, risposta As Func(Of Form, Boolean)) As List(Of String)
+    Public Function ConDialoghi(azione As Action(Of List(Of String)), risposta As Func(Of Form, Boolean)) As List(Of String)
         Dim visti As New List(Of String)
         Dim gestiti As New HashSet(Of Form)
         Dim t As New Timer With {.Interval = 50}
@@ -85,7 +89,7 @@ Public Module Aiuti
                            End Sub
         t.Start()
         Try
-            azione()
+            azione(visti)
         Finally
             t.Stop() : t.Dispose()
         End Try
@@ -103,6 +107,37 @@ Public Module Aiuti
                    fm.DialogResult = esito
                    Return True
                End Function
+    End Function
+
+    ''' <summary>Answers Mono's save dialog with the given file.</summary>
+    Public Function SalvaCome(percorso As String) As Func(Of Form, Boolean)
+        Return Function(fm)
+                   Dim nome = fm.Controls.OfType(Of ComboBox).First(Function(c) Not c.Text.Contains("(*."))
+                   nome.Text = percorso
+                   fm.Controls.OfType(Of Button).First(Function(b) b.Text = "Save").PerformClick()
+                   Return True
+               End Function
+    End Function
+
+    ''' <summary>An HTTP server on 127.0.0.1 that answers every request with corpo.</summary>
+    Public Function ServerHttp(corpo As String) As Net.Sockets.TcpListener
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Task.Run(Sub()
+                     Try
+                         Do
+                             Using c = l.AcceptTcpClient(), s = c.GetStream()
+                                 Dim buf(8191) As Byte
+                                 s.Read(buf, 0, buf.Length)
+                                 Dim b = Text.Encoding.UTF8.GetBytes(corpo)
+                                 Dim h = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & b.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                                 s.Write(h, 0, h.Length) : s.Write(b, 0, b.Length)
+                             End Using
+                         Loop
+                     Catch
+                     End Try
+                 End Sub)
+        Return l
     End Function
 
 End Module
