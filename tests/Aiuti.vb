@@ -140,4 +140,25 @@ Public Module Aiuti
         Return l
     End Function
 
+    ''' <summary>
+    ''' Puts first on PATH a program of that name that records its arguments, and the text of
+    ''' any file they name, in the returned log file; stubs/bin ends PATH after a ";".
+    ''' </summary>
+    Public Function ProgrammaFinto(nome As String) As String
+        Dim d = CartellaTemp()
+        Dim registro = Path.Combine(d, nome & ".log")
+        File.WriteAllText(Path.Combine(d, nome), "#!/bin/sh" & vbLf & "echo ""$*"" >> '" & registro & "'" & vbLf &
+                          "for a in ""$@""; do [ -f ""$a"" ] && cat ""$a"" >> '" & registro & "'; done" & vbLf & "exit 0" & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(d, nome)).WaitForExit()
+        Dim stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "bin"))
+        Dim originale = Environment.GetEnvironmentVariable("PATH").Split(";"c)(0)
+        Environment.SetEnvironmentVariable("PATH", d & ":" & originale & ";" & stubs)
+        Return registro
+    End Function
+
+    Public Function Registrato(registro As String) As String
+        Attendi(Function() File.Exists(registro), 10)
+        Return If(File.Exists(registro), File.ReadAllText(registro), "")
+    End Function
+
 End Module
