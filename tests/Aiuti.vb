@@ -156,8 +156,8 @@ Public Module Aiuti
         Return registro
     End Function
 
-    Public Function Registrato(registro As String) As String
-        Attendi(Function() File.Exists(registro), 10)
+    Public Function Registrato(registro As String, atteso As String) As String
+        Attendi(Function() File.Exists(registro) AndAlso File.ReadAllText(registro).Contains(atteso), 10)
         Return If(File.Exists(registro), File.ReadAllText(registro), "")
     End Function
 

@@ -8,6 +8,9 @@ Public Class TestAvvio
     Sub MainApreLaFinestraConGliArgomentiEQuelliDellaPipe()
         ProfiloPulito()
         Dim a = CartellaTemp(), b = CartellaTemp()
+        ' Mono's WindowsFormsSynchronizationContext posts to the thread that first built one; that
+        ' must be the tests' thread, not this short-lived one.
+        Dim contesto As New WindowsFormsSynchronizationContext()
         Dim avvio As New Threading.Thread(Sub() Program.Main({a, "/non/esiste"}))
         avvio.SetApartmentState(Threading.ApartmentState.STA)
         avvio.Start()
@@ -83,7 +86,7 @@ Public Class TestAvvio
             f.txtPaths.Text = """" & a & """ ; " & a & "/;" & b
             f.txtContent.Text = "parola"
             Cerca(f)
-            Assert.Equal({a, b}, Risultati(f).Select(Function(r) r.DirectoryPath).OrderBy(Function(p) p))
+            Assert.Equal({a, b}.OrderBy(Function(p) p), Risultati(f).Select(Function(r) r.DirectoryPath).OrderBy(Function(p) p))
         Finally
             Chiudi(f)
         End Try

@@ -112,9 +112,9 @@ Public Class TestRicerca
             f.txtPaths.Text = cartella
             f.txtContent.Text = "ago"
             f.btnSearch.PerformClick()
-            Assert.True(f.mnuActionStop.Enabled)
+            Assert.True(f.mnuActionStop.Enabled, "Ferma non attivo")
             f.mnuActionStop.PerformClick()
-            Assert.True(Attendi(Function() f.btnSearch.Enabled))
+            Assert.True(Attendi(Function() f.btnSearch.Enabled), "la ricerca non si ferma")
             Assert.Equal("Ricerca interrotta", f.lblStatusMain.Text)
             Assert.True(Risultati(f).Count < 3000)
         Finally
