@@ -4,4 +4,4 @@
 root="$(cd "$(dirname "$0")" && pwd)"
 dotnet build "$root/src" -nologo -v q >/dev/null || exit 1
 # stubs/bin first on PATH; the ";folder" at the end is where FindSevenZipExe looks.
-PATH="$root/stubs/bin:$PATH;$root/stubs/bin" MONO_IOMAP=all exec mono "$root/src/bin/Debug/net48/FileFinder.exe" "$@"
+PATH="$root/stubs/bin:$PATH:;$root/stubs/bin" MONO_IOMAP=all exec mono "$root/src/bin/Debug/net48/FileFinder.exe" "$@"

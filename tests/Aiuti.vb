@@ -152,7 +152,7 @@ Public Module Aiuti
         Process.Start("chmod", "+x " & Path.Combine(d, nome)).WaitForExit()
         Dim stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "bin"))
         Dim originale = Environment.GetEnvironmentVariable("PATH").Split(";"c)(0)
-        Environment.SetEnvironmentVariable("PATH", d & ":" & originale & ";" & stubs)
+        Environment.SetEnvironmentVariable("PATH", d & ":" & originale & ":;" & stubs)
         Return registro
     End Function
 
