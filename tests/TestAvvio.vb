@@ -82,6 +82,10 @@ Public Class TestAvvio
             Assert.Equal(a & ";" & b & ";" & c & ";" & d, f.txtPaths.Text)
             f.btnClearPaths.PerformClick()
             Assert.Equal("", f.txtPaths.Text)
+            f.folderBrowser.SelectedPath = c
+            ConDialoghi(Sub() f.btnAddPath.PerformClick(), Rispondi(DialogResult.OK))
+            Assert.Equal(c, f.txtPaths.Text)
+            f.txtPaths.Text = ""
             ' Typed: quotes, spaces, a trailing separator and duplicates.
             f.txtPaths.Text = """" & a & """ ; " & a & "/;" & b
             f.txtContent.Text = "parola"
