@@ -27,6 +27,15 @@ Public Module Aiuti
         Return d
     End Function
 
+    ''' <summary>A new folder holding the given files, as name, text, name, text...</summary>
+    Public Function CartellaConFile(ParamArray nomiETesti As String()) As String
+        Dim d = CartellaTemp()
+        For i = 0 To nomiETesti.Length - 2 Step 2
+            File.WriteAllText(Path.Combine(d, nomiETesti(i)), nomiETesti(i + 1))
+        Next
+        Return d
+    End Function
+
     Public Function ApriForm(ParamArray args As String()) As MainForm
         ' Awaits in the form resume on this thread, as under Application.Run.
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())

@@ -2,12 +2,8 @@
 Public Class TestCollegamenti
 
     Private Shared Function FormConFile(ParamArray contenuti As String()) As MainForm
-        Dim cartella = CartellaTemp()
-        For i = 0 To contenuti.Length - 1
-            File.WriteAllText(Path.Combine(cartella, "f" & i & ".txt"), contenuti(i))
-        Next
         Dim f = ApriForm()
-        f.txtPaths.Text = cartella
+        f.txtPaths.Text = CartellaConFile(contenuti.SelectMany(Function(c, i) {"f" & i & ".txt", c}).ToArray())
         Return f
     End Function
 

@@ -4,10 +4,7 @@ Public Class TestRicerca
     <Fact>
     Sub RicercaPerContenutoElencaIFileTrovati()
         ProfiloPulito()
-        Dim cartella = CartellaTemp()
-        File.WriteAllText(Path.Combine(cartella, "uno.txt"), "alfa beta alfa")
-        File.WriteAllText(Path.Combine(cartella, "due.log"), "gamma" & vbLf & "alfa")
-        File.WriteAllText(Path.Combine(cartella, "tre.txt"), "nulla")
+        Dim cartella = CartellaConFile("uno.txt", "alfa beta alfa", "due.log", "gamma" & vbLf & "alfa", "tre.txt", "nulla")
         Dim f = ApriForm()
         Try
             f.txtPaths.Text = cartella
@@ -125,11 +122,8 @@ Public Class TestRicerca
     <Fact>
     Sub RisultatiOrdinatiAnteprimaModificaESchermoIntero()
         ProfiloPulito()
-        Dim cartella = CartellaTemp()
+        Dim cartella = CartellaConFile("a.txt", "x alfa" & vbLf & "y alfa z alfa", "b.txt", "alfa", "c.txt", "alfa alfa")
         Dim a = Path.Combine(cartella, "a.txt")
-        File.WriteAllText(a, "x alfa" & vbLf & "y alfa z alfa")
-        File.WriteAllText(Path.Combine(cartella, "b.txt"), "alfa")
-        File.WriteAllText(Path.Combine(cartella, "c.txt"), "alfa alfa")
         Dim f = ApriForm()
         Try
             f.txtPaths.Text = cartella

@@ -11,9 +11,7 @@ Public Class TestShell
     Sub MenuDeiRisultatiEDoppioClic()
         ProfiloPulito()
         Dim explorer = ProgrammaFinto("explorer.exe")
-        Dim cartella = CartellaTemp()
-        File.WriteAllText(Path.Combine(cartella, "a.txt"), "alfa")
-        File.WriteAllText(Path.Combine(cartella, "b.txt"), "alfa")
+        Dim cartella = CartellaConFile("a.txt", "alfa", "b.txt", "alfa")
         Dim f = ApriForm()
         Try
             f.txtPaths.Text = cartella
