@@ -228,8 +228,6 @@ Public NotInheritable Class SearchEngine
     ''' not deduplicated, so overlapping roots yield the same file more than once.
     ''' </summary>
     Private Iterator Function EnumerateAllFiles(options As SearchOptions, ct As CancellationToken) As IEnumerable(Of FileInfo)
-        Dim enumOptsRecursive As SearchOption = If(options.Recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
-
         For Each root In options.Paths
             If ct.IsCancellationRequested Then Return
             If String.IsNullOrWhiteSpace(root) Then Continue For
@@ -261,7 +259,7 @@ Public NotInheritable Class SearchEngine
             Dim enumError As Exception = Nothing
 
             Try
-                fsEnum = Directory.EnumerateFiles(normalized, "*", enumOptsRecursive).GetEnumerator()
+                fsEnum = EnumerateFolderFiles(normalized, options.Recursive).GetEnumerator()
             Catch ex As Exception
                 enumError = ex
                 Log.Write($"SearchEngine: EnumerateFiles fallita su {normalized}: {enumError.Message}")
@@ -295,5 +293,30 @@ Public NotInheritable Class SearchEngine
                 Loop
             End Using
         Next
+    End Function
+
+    ''' <summary>
+    ''' The files of a folder and, when recursive, of its subfolders, one folder at a time. A folder
+    ''' that cannot be listed is logged and skipped; folder links and reparse points are not entered,
+    ''' and devices and offline files are left out.
+    ''' </summary>
+    Private Iterator Function EnumerateFolderFiles(root As String, recursive As Boolean) As IEnumerable(Of String)
+        Dim folders As New Stack(Of String)
+        folders.Push(root)
+        Do While folders.Count > 0
+            Dim folder = folders.Pop()
+            Try
+                If recursive Then
+                    For Each d In New DirectoryInfo(folder).EnumerateDirectories()
+                        If (d.Attributes And FileAttributes.ReparsePoint) = 0 Then folders.Push(d.FullName)
+                    Next
+                End If
+                For Each f In New DirectoryInfo(folder).EnumerateFiles()
+                    If (f.Attributes And (FileAttributes.Device Or FileAttributes.Offline)) = 0 Then Yield f.FullName
+                Next
+            Catch ex As Exception
+                Log.Write($"SearchEngine: EnumerateFiles fallita su {folder}: {ex.Message}")
+            End Try
+        Loop
     End Function
 End Class
