@@ -2,7 +2,7 @@
 ' It keeps only the members that FileFinder calls and does their work on a RichTextBox: text,
 ' ranges addressed by Place (line and column), colouring of ranges, selection and scrolling.
 ' Mono's RichTextBox paints no back colour, so the control paints range backgrounds itself, as
-' a translucent layer over the text after each repaint.
+' a translucent layer over the freshly painted text after each repaint.
 ' Line numbers, folding, bookmarks and the other service colours are stored but not drawn.
 
 ''' <summary>Position in the text: column iChar on line iLine, both 0-based.</summary>
@@ -127,8 +127,11 @@ Public Class FastColoredTextBox
 
     Protected Overrides Sub OnTextChanged(e As EventArgs)
         MyBase.OnTextChanged(e)
-        ' Colouring a range is not an edit of the text.
-        If Not _coloring Then RaiseEvent TextChanged(Me, New TextChangedEventArgs())
+        ' Colouring a range is not an edit of the text. New, cleared or edited text drops the
+        ' painted backgrounds, so none is left over characters it was not set on.
+        If _coloring Then Return
+        _sfondi.Clear()
+        RaiseEvent TextChanged(Me, New TextChangedEventArgs())
     End Sub
 
     Friend Sub Colora(r As Range, fore As Color, back As Color)
@@ -150,6 +153,9 @@ Public Class FastColoredTextBox
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)
+        ' A paint that covers part of the control would leave the layer of the last paint in the
+        ' rest, and layers laid one over another hide the text: the whole control is repainted.
+        If m.Msg = WM_PAINT AndAlso _sfondi.Count > 0 Then Invalidate()
         MyBase.WndProc(m)
         If m.Msg <> WM_PAINT OrElse _sfondi.Count = 0 OrElse Not IsHandleCreated Then Return
         Dim t = Text
