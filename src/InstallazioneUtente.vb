@@ -114,17 +114,13 @@ Public Module InstallazioneUtente
 
     Private Sub CreaShortcut(percorsoLink As String, percorsoExe As String)
         ' WScript.Shell is late-bound COM, so no interop reference is needed. If the ProgID is not
-        ' registered, this throws.
-        Dim tipoShell As Type = Type.GetTypeFromProgID("WScript.Shell")
-        If tipoShell Is Nothing Then
-            Throw New InvalidOperationException("WScript.Shell non disponibile.")
-        End If
-
+        ' registered, CreateObject throws.
         Dim shell As Object = Nothing
         Dim shortcut As Object = Nothing
 
         Try
-            shell = Activator.CreateInstance(tipoShell)
+            shell = CreateObject("WScript.Shell")
+            Dim tipoShell As Type = shell.GetType()
             shortcut = tipoShell.InvokeMember("CreateShortcut",
                                               Reflection.BindingFlags.InvokeMethod,
                                               Nothing,

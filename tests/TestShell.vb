@@ -67,17 +67,19 @@ Public Class TestShell
         Dim cmd = ProgrammaFinto("cmd.exe")
         Dim cartella = DisinstallazioneUtente.PercorsoInstallazionePredefinito()
         If Directory.Exists(cartella) Then Directory.Delete(cartella, True)
+        Dim desktop = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
+        Directory.CreateDirectory(desktop)
         Dim f = ApriForm()
         Try
-            ' The copy works; the shortcuts need WScript.Shell, which Mono lacks.
             Dim visti = ConDialoghi(Sub() f.mnuInstallUser.PerformClick(), Rispondi(DialogResult.Yes))
-            Assert.StartsWith("Installazione utente non riuscita:", visti(0))
-            Assert.StartsWith("Installazione completata.", visti(1))
-            Assert.StartsWith("Integrazione completata.", visti(2))
-            Assert.Equal({"FastColoredTextBox.dll", "FileFinder.TestRunner.exe", "FileFinder.Tests.dll", "FileFinder.exe"},
+            Assert.StartsWith("Installazione completata.", visti(0))
+            Assert.StartsWith("Integrazione completata.", visti(1))
+            Assert.Equal({"FastColoredTextBox.dll", "FileFinder.TestRunner.exe", "FileFinder.Tests.dll", "FileFinder.WScriptShell.dll", "FileFinder.exe"},
                          Directory.GetFiles(cartella).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n, StringComparer.Ordinal))
+            Dim installato = Path.Combine(cartella, Path.GetFileName(Application.ExecutablePath))
+            Assert.Contains("TargetPath=" & installato, File.ReadAllLines(Path.Combine(desktop, "FileFinder.lnk")))
             ' The classic menu, in Mono's registry.
-            Assert.Equal(Application.ExecutablePath, IntegrazioneExplorer.LeggiPercorsoExeConfigurato())
+            Assert.Equal(installato, IntegrazioneExplorer.LeggiPercorsoExeConfigurato())
             Assert.Equal("Menu contestuale: aggiorna...", f.btnMenuContestuale.Text)
             Assert.True(AppSettings.LoadBoolean("PromptIntegrazioneExplorerCompletato", False))
             visti = ConDialoghi(Sub() f.mnuInstallRimuoviMenu.PerformClick(), Rispondi(DialogResult.Yes))
@@ -85,9 +87,6 @@ Public Class TestShell
             Assert.False(IntegrazioneExplorer.MenuContestualeInstallato())
             Assert.Equal("Menu contestuale...", f.btnMenuContestuale.Text)
 
-            Dim desktop = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
-            Directory.CreateDirectory(desktop)
-            File.WriteAllText(Path.Combine(desktop, "FileFinder.lnk"), "")
             visti = ConDialoghi(Sub() f.mnuInstallDisinstalla.PerformClick(), Rispondi(DialogResult.Yes))
             Assert.Equal("Disinstallazione pianificata correttamente.", visti.Last())
             Assert.False(Directory.Exists(cartella))
