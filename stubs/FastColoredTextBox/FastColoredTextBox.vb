@@ -128,9 +128,10 @@ Public Class FastColoredTextBox
     Protected Overrides Sub OnTextChanged(e As EventArgs)
         MyBase.OnTextChanged(e)
         ' Colouring a range is not an edit of the text. New, cleared or edited text drops the
-        ' painted backgrounds, so none is left over characters it was not set on.
+        ' painted backgrounds, and the whole control is repainted without them, so none is left
+        ' over characters it was not set on.
         If _coloring Then Return
-        _sfondi.Clear()
+        If _sfondi.Count > 0 Then _sfondi.Clear() : Invalidate()
         RaiseEvent TextChanged(Me, New TextChangedEventArgs())
     End Sub
 
