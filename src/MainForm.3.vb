@@ -498,10 +498,10 @@ Partial Public Class MainForm
                                   "FileFinder", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning)
         Select Case ans
             Case DialogResult.Cancel : Return False
-            Case DialogResult.Yes : SavePreviewFile()
+            Case DialogResult.Yes : SavePreviewFile() : If _previewDirty Then Return False
         End Select
-        ' Both Yes and No end here. With No the edits are dropped, and clearing the flag lets the
-        ' next preview replace them.
+        ' Yes with a failed save keeps the edits; a saved Yes and No end here. With No the edits
+        ' are dropped, and clearing the flag lets the next preview replace them.
         _previewDirty = False
         UpdateSaveEnabled()
         Return True

@@ -169,6 +169,17 @@ Public Class TestRicerca
             ConDialoghi(Sub() f.lvResults.Items(2).Selected = True, Rispondi(DialogResult.No))
             Assert.Equal(Path.Combine(cartella, "c.txt"), f.lblPreviewPath.Text)
             Assert.Equal("ancora", File.ReadAllText(a))
+            ' Yes with a save that fails keeps the edit and its preview.
+            editor.Text = "tenuto"
+            f.lvResults.SelectedIndices.Clear()
+            Directory.Move(cartella, cartella & "_spostata")
+            visti = ConDialoghi(Sub() f.lvResults.Items(0).Selected = True, Rispondi(DialogResult.Yes))
+            Assert.StartsWith("Impossibile salvare", visti.Last())
+            Assert.Equal(Path.Combine(cartella, "c.txt"), f.lblPreviewPath.Text)
+            Assert.Equal("tenuto", editor.Text)
+            Directory.Move(cartella & "_spostata", cartella)
+            f.btnSaveFile.PerformClick()
+            Assert.Equal("tenuto", File.ReadAllText(Path.Combine(cartella, "c.txt")))
 
             ' Full screen and back to column 0, row 1 of the preview layout.
             f.btnFullscreen.PerformClick()
