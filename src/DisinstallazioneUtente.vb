@@ -81,6 +81,7 @@ Public Module DisinstallazioneUtente
             Dim batPath = Path.Combine(Path.GetTempPath(), "ff_uninstall_" & Guid.NewGuid().ToString("N") & ".bat")
             Dim b As New System.Text.StringBuilder()
             b.AppendLine("@echo off")
+            b.AppendLine("chcp 65001 >nul")
             b.AppendLine("setlocal")
             b.AppendLine("set ""DIR=" & cartella.Replace("""", """""").Replace("%", "%%") & """")
             ' Up to 40 attempts about one second apart, while the program releases its files.
@@ -92,7 +93,7 @@ Public Module DisinstallazioneUtente
             b.AppendLine(":cleanup")
             b.AppendLine("del ""%~f0"" >nul 2>&1")
             b.AppendLine("endlocal")
-            File.WriteAllText(batPath, b.ToString(), System.Text.Encoding.ASCII)
+            File.WriteAllText(batPath, b.ToString(), New System.Text.UTF8Encoding(False))
 
             Dim psi As New ProcessStartInfo("cmd.exe", "/c """ & batPath.Replace("""", """""") & """") With {
                 .UseShellExecute = False,

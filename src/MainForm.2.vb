@@ -397,6 +397,8 @@ Partial Public Class MainForm
             Dim batPath = Path.Combine(Path.GetTempPath(), "ff_update_" & Guid.NewGuid().ToString("N") & ".bat")
             Dim b As New System.Text.StringBuilder()
             b.AppendLine("@echo off")
+            ' cmd reads the lines after chcp 65001 as UTF-8, so the paths keep any character.
+            b.AppendLine("chcp 65001 >nul")
             b.AppendLine("setlocal")
             ' Doubling quotes and percent signs keeps the path literal inside the cmd "set" line,
             ' so a "%" in a folder name is not expanded as a variable.
@@ -423,9 +425,8 @@ Partial Public Class MainForm
             b.AppendLine("del ""%SRC%"" >nul 2>&1")
             b.AppendLine("del ""%~f0"" >nul 2>&1")
             b.AppendLine("endlocal")
-            ' The script is written as ASCII, so any path character outside ASCII does not survive
-            ' into SRC or DST.
-            File.WriteAllText(batPath, b.ToString(), System.Text.Encoding.ASCII)
+            ' The script is written as UTF-8 without BOM, so the "@echo off" line stays plain.
+            File.WriteAllText(batPath, b.ToString(), New System.Text.UTF8Encoding(False))
 
             Dim args = "/c """ & batPath.Replace("""", """""") & """"
             Dim psi As New ProcessStartInfo("cmd.exe", args) With {

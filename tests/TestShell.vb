@@ -120,6 +120,9 @@ Public Class TestShell
         Assert.False(CBool(Chiama(f, "VersioneRemotaPiuRecente", "", VersioneApp)))
 
         Dim cmd = ProgrammaFinto("cmd.exe")
+        ' A profile folder with an accented name.
+        Dim dati = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(CartellaTemp(), "Università"))
         Dim cartella = DisinstallazioneUtente.PercorsoInstallazionePredefinito()
         Directory.CreateDirectory(cartella)
         Dim installato = Path.Combine(cartella, Path.GetFileName(Application.ExecutablePath))
@@ -143,6 +146,7 @@ Public Class TestShell
         Finally
             server.Stop()
             Directory.Delete(cartella, True)
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", dati)
             Chiudi(f)
         End Try
     End Sub
