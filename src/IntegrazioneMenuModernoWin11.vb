@@ -206,6 +206,10 @@ Public Module IntegrazioneMenuModernoWin11
             }
             Using p = Process.Start(psi)
                 If p Is Nothing Then Return False
+                ' Both pipes are read to the end, so long build output cannot fill one and block.
+                Dim errori = p.StandardError.ReadToEndAsync()
+                p.StandardOutput.ReadToEnd()
+                errori.Wait()
                 p.WaitForExit()
                 Return (p.ExitCode = 0)
             End Using
