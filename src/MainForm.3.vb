@@ -150,9 +150,11 @@ Partial Public Class MainForm
             Me.BeginInvoke(New Action(Of Object, SearchSummary)(AddressOf OnFinished), sender, s)
             Return
         End If
-        ' Move queued results into the list before the timer stops, since nothing else drains
-        ' after this point.
-        DrainPending()
+        ' Move all queued results into the list before the timer stops, since nothing else drains
+        ' after this point. Each drain moves at most 500.
+        Do
+            DrainPending()
+        Loop Until _pending.IsEmpty
         drainTimer.Stop()
         _isSearching = False
         UpdateControlsForSearchState()

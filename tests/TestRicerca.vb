@@ -13,6 +13,18 @@ Public Class TestRicerca
             Assert.Equal(2, f.lvResults.VirtualListSize)
             Assert.Equal({"due.log", "uno.txt"}, Risultati(f).Select(Function(r) r.FileName).OrderBy(Function(n) n))
             Assert.Equal("Completato — 2 file trovati su 3 scansionati", f.lblStatusMain.Text)
+
+            ' A search that ends with more results queued than one drain moves lists them all.
+            Dim molti = CartellaTemp()
+            For i = 1 To 1600
+                File.WriteAllText(Path.Combine(molti, i & ".txt"), "")
+            Next
+            f.txtPaths.Text = molti
+            f.txtContent.Text = ""
+            f.btnSearch.PerformClick()
+            Threading.Thread.Sleep(2000)
+            Assert.True(Attendi(Function() f.btnSearch.Enabled), "la ricerca non finisce")
+            Assert.Equal(1600, f.lvResults.VirtualListSize)
         Finally
             Chiudi(f)
         End Try
