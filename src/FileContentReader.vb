@@ -32,7 +32,10 @@ Public Module FileContentReader
                     If n <= 0 Then Exit While
                     read += n
                 End While
-                If skipBinary AndAlso LooksBinary(head, read) Then Return False
+                ' The NULs of UTF-16 and UTF-32 text are not binary when a byte-order mark says so.
+                Dim bomWide = read >= 2 AndAlso ((head(0) = &HFF AndAlso head(1) = &HFE) OrElse (head(0) = &HFE AndAlso head(1) = &HFF) OrElse
+                    (read >= 4 AndAlso head(0) = 0 AndAlso head(1) = 0 AndAlso head(2) = &HFE AndAlso head(3) = &HFF))
+                If skipBinary AndAlso Not bomWide AndAlso LooksBinary(head, read) Then Return False
                 enc = DetectEncoding(head, read)
                 ' Rewind so the reader decodes the whole file. The reader also checks for a BOM,
                 ' which then takes precedence over enc.
@@ -76,13 +79,13 @@ Public Module FileContentReader
     Private Function DetectEncoding(head As Byte(), count As Integer) As Encoding
         ' BOMs
         If count >= 3 AndAlso head(0) = &HEF AndAlso head(1) = &HBB AndAlso head(2) = &HBF Then Return Encoding.UTF8
+        If count >= 4 AndAlso head(0) = &HFF AndAlso head(1) = &HFE AndAlso head(2) = &H0 AndAlso head(3) = &H0 Then Return Encoding.UTF32
         If count >= 2 AndAlso head(0) = &HFF AndAlso head(1) = &HFE Then Return Encoding.Unicode
         If count >= 2 AndAlso head(0) = &HFE AndAlso head(1) = &HFF Then Return Encoding.BigEndianUnicode
-        If count >= 4 AndAlso head(0) = &HFF AndAlso head(1) = &HFE AndAlso head(2) = &H0 AndAlso head(3) = &H0 Then Return Encoding.UTF32
         ' Too few bytes to judge; assume UTF-8.
         If count < 16 Then Return Encoding.UTF8
-        ' With skipBinary on, a sample containing any NUL is rejected before this runs. This check
-        ' therefore only decides when skipBinary is off.
+        ' With skipBinary on, a sample without BOM containing any NUL is rejected before this runs.
+        ' This check therefore only decides when skipBinary is off.
         Dim nulls As Integer = 0, half As Integer = count \ 2
         Dim i As Integer = 1
         While i < count

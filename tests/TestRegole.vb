@@ -20,10 +20,10 @@ Public Class TestRegole
     Sub LetturaDelContenuto()
         Dim bom = Function(b As Byte(), t As String, enc As Encoding) b.Concat(enc.GetBytes(t)).ToArray()
         Assert.Equal("àb", Leggi(bom({&HEF, &HBB, &HBF}, "àb", Encoding.UTF8)))
-        ' UTF-16 holds NULs, so it is read only when binaries are not skipped.
-        Assert.Equal("ciao", Leggi(bom({&HFF, &HFE}, "ciao", Encoding.Unicode), saltaBinari:=False))
-        Assert.Equal("ciao", Leggi(bom({&HFE, &HFF}, "ciao", Encoding.BigEndianUnicode), saltaBinari:=False))
-        Assert.Null(Leggi(bom({&HFF, &HFE}, "ciao", Encoding.Unicode)))
+        ' The NULs of UTF-16 and UTF-32 after their BOM are text, even when binaries are skipped.
+        Assert.Equal("ciao", Leggi(bom({&HFF, &HFE}, "ciao", Encoding.Unicode)))
+        Assert.Equal("ciao", Leggi(bom({&HFE, &HFF}, "ciao", Encoding.BigEndianUnicode)))
+        Assert.Equal("ciao", Leggi(bom({&HFF, &HFE, 0, 0}, "ciao", Encoding.UTF32)))
         ' Without BOM it is told by the NULs at odd positions.
         Assert.Equal("testo senza bom", Leggi(Encoding.Unicode.GetBytes("testo senza bom"), saltaBinari:=False))
         ' More than 1/32 of control bytes marks a sample binary.
