@@ -41,12 +41,12 @@ Partial Public Class MainForm
         If String.IsNullOrWhiteSpace(text) Then Return Nothing
         ' Prova prima con la cultura locale, poi con quella invariante
         Dim v As Double
-        ' The current culture is tried first, then invariant, so both "1,5" and "1.5" can be
-        ' accepted. With NumberStyles.Any, the group separator of the current culture is also
-        ' accepted.
-        If Not Double.TryParse(text, Globalization.NumberStyles.Any,
+        ' The current culture is tried first, then invariant with "," read as ".", so both "1,5"
+        ' and "1.5" are accepted. NumberStyles.Float takes no group separator, which would
+        ' otherwise be skipped and make "1.5" read as 15 where "." groups digits.
+        If Not Double.TryParse(text, Globalization.NumberStyles.Float,
                                Globalization.CultureInfo.CurrentCulture, v) Then
-            If Not Double.TryParse(text, Globalization.NumberStyles.Any,
+            If Not Double.TryParse(text.Replace(","c, "."c), Globalization.NumberStyles.Float,
                                    Globalization.CultureInfo.InvariantCulture, v) Then
                 Return Nothing
             End If

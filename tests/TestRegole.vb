@@ -98,8 +98,10 @@ Public Class TestRegole
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("it-IT")
             Assert.Equal(1572864L, parse("1,5", "MB"))
+            Assert.Equal(1572864L, parse("1.5", "MB"))
             Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
             Assert.Equal(1572864L, parse("1.5", "MB"))
+            Assert.Equal(1572864L, parse("1,5", "MB"))
             Assert.Equal(2048L, parse("2", "kb"))
             Assert.Equal(3L * 1024 * 1024 * 1024, parse("3", "GB"))
             Assert.Equal(7L, parse("7", "B"))
