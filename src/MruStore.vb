@@ -36,9 +36,9 @@ Public NotInheritable Class MruStore
             For Each line In lines
                 If line Is Nothing Then Continue For
                 Dim trimmed As String = line
-                ' Any line wrapped in brackets switches the current section. Lines in unknown
-                ' sections, or before any header, are ignored.
-                If trimmed.StartsWith("[") AndAlso trimmed.EndsWith("]") Then
+                ' Only the two headers that Save writes switch the current section, so an entry
+                ' wrapped in brackets stays an entry. Lines before any header are ignored.
+                If trimmed = "[Names]" OrElse trimmed = "[Contents]" Then
                     section = trimmed.Substring(1, trimmed.Length - 2)
                     Continue For
                 End If

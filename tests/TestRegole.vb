@@ -137,7 +137,7 @@ Public Class TestRegole
     Sub CronologiaSuFile()
         ProfiloPulito()
         Dim mru = Path.Combine(CartellaConfig, "mru.txt")
-        File.WriteAllLines(mru, {"prima", "[Names]", "n1", "", "[Altro]", "x", "[Contents]", "c1"}.Concat(Enumerable.Range(2, 12).Select(Function(i) "c" & i)))
+        File.WriteAllLines(mru, {"prima", "[Names]", "n1", "", "[Contents]", "c1"}.Concat(Enumerable.Range(2, 12).Select(Function(i) "c" & i)))
         Dim store = MruStore.Load()
         Assert.Equal({"n1"}, store.Names)
         Assert.Equal(Enumerable.Range(1, 10).Select(Function(i) "c" & i), store.Contents)
