@@ -41,6 +41,8 @@ Public Module AppSettings
                 dict(k) = v
             Next
         Catch
+            ' Nothing tells a file that can't be read from one without keys, so no save rewrites it.
+            Return Nothing
         End Try
         Return dict
     End Function
@@ -68,7 +70,7 @@ Public Module AppSettings
         SyncLock _lock
             Dim all = ReadAll()
             Dim raw As String = Nothing
-            If all.TryGetValue("Theme", raw) Then
+            If all IsNot Nothing AndAlso all.TryGetValue("Theme", raw) Then
                 Dim t As AppTheme
                 If [Enum].TryParse(raw, t) Then Return t
             End If
@@ -80,6 +82,7 @@ Public Module AppSettings
     Public Sub SaveTheme(t As AppTheme)
         SyncLock _lock
             Dim all = ReadAll()
+            If all Is Nothing Then Return
             all("Theme") = t.ToString()
             WriteAll(all)
         End SyncLock
@@ -90,7 +93,7 @@ Public Module AppSettings
         SyncLock _lock
             Dim all = ReadAll()
             Dim raw As String = Nothing
-            If all.TryGetValue(key, raw) Then Return raw
+            If all IsNot Nothing AndAlso all.TryGetValue(key, raw) Then Return raw
         End SyncLock
         Return defaultValue
     End Function
@@ -99,6 +102,7 @@ Public Module AppSettings
         If String.IsNullOrWhiteSpace(key) Then Return
         SyncLock _lock
             Dim all = ReadAll()
+            If all Is Nothing Then Return
             all(key) = If(value, "")
             WriteAll(all)
         End SyncLock
