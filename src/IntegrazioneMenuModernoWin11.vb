@@ -100,17 +100,18 @@ Public Module IntegrazioneMenuModernoWin11
             ' Verb "runas" needs UseShellExecute = True, which rules out redirected output. That
             ' is why errors come back through errorFile.
             Dim psi = New ProcessStartInfo("powershell.exe", "-NoProfile -ExecutionPolicy Bypass -File """ & scriptPath & """") With {.UseShellExecute = True, .Verb = "runas", .WindowStyle = ProcessWindowStyle.Hidden}
-            Dim p = Process.Start(psi)
-            If p Is Nothing Then
-                errore = "Impossibile avviare il processo di installazione elevata."
-                Return False
-            End If
-            p.WaitForExit()
-            If p.ExitCode = 0 Then Return True
+            Using p = Process.Start(psi)
+                If p Is Nothing Then
+                    errore = "Impossibile avviare il processo di installazione elevata."
+                    Return False
+                End If
+                p.WaitForExit()
+                If p.ExitCode = 0 Then Return True
 
-            If File.Exists(errorFile) Then errore = File.ReadAllText(errorFile).Trim()
-            If String.IsNullOrWhiteSpace(errore) Then errore = "Installazione menu moderno non riuscita (exit code " & p.ExitCode & ")."
-            Return False
+                If File.Exists(errorFile) Then errore = File.ReadAllText(errorFile).Trim()
+                If String.IsNullOrWhiteSpace(errore) Then errore = "Installazione menu moderno non riuscita (exit code " & p.ExitCode & ")."
+                Return False
+            End Using
         Catch ex As Win32Exception When ex.NativeErrorCode = 1223
             errore = "Operazione annullata dall'utente (prompt amministratore)."
             Return False
