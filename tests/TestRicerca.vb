@@ -22,6 +22,7 @@ Public Class TestRicerca
             f.txtPaths.Text = molti
             f.txtContent.Text = ""
             f.btnSearch.PerformClick()
+            ' The UI thread sleeps, so no timer tick drains the queue before the search ends.
             Threading.Thread.Sleep(2000)
             Assert.True(Attendi(Function() f.btnSearch.Enabled), "la ricerca non finisce")
             Assert.Equal(1600, f.lvResults.VirtualListSize)
