@@ -188,26 +188,26 @@ Public Module IntegrazioneExplorer
     Private Function EstraiPrimoPercorsoDaComando(comando As String) As String
         If String.IsNullOrWhiteSpace(comando) Then Return ""
 
-        Dim comandoInPrincipale As String = comando.Trim()
+        Dim comandoPulito As String = comando.Trim()
 
-        Dim indiceApex As Integer
+        Dim indiceVirgolette As Integer
         ' For a quoted command, the path is the text between the first two quotes. With empty
         ' quotes or no closing quote, the code falls through to the space split.
-        If comandoInPrincipale.StartsWith("""", StringComparison.Ordinal) Then
-            indiceApex = comandoInPrincipale.IndexOf("""", 1, StringComparison.Ordinal)
-            If indiceApex > 1 Then
-                Return comandoInPrincipale.Substring(1, indiceApex - 1)
+        If comandoPulito.StartsWith("""", StringComparison.Ordinal) Then
+            indiceVirgolette = comandoPulito.IndexOf("""", 1, StringComparison.Ordinal)
+            If indiceVirgolette > 1 Then
+                Return comandoPulito.Substring(1, indiceVirgolette - 1)
             End If
         End If
 
         ' Unquoted, the path is the text before the first space; with no space, the whole trimmed
         ' command is returned.
-        Dim indiceSpazio As Integer = comandoInPrincipale.IndexOf(" "c)
+        Dim indiceSpazio As Integer = comandoPulito.IndexOf(" "c)
         If indiceSpazio > 0 Then
-            Return comandoInPrincipale.Substring(0, indiceSpazio)
+            Return comandoPulito.Substring(0, indiceSpazio)
         End If
 
-        Return comandoInPrincipale
+        Return comandoPulito
     End Function
 
     Private Sub NotificaExplorer()

@@ -45,15 +45,15 @@ Partial Public Class MainForm
     End Sub
 
     Private Function GetSelectedResults() As List(Of SearchResult)
-        Dim Rv As New List(Of SearchResult)()
+        Dim result As New List(Of SearchResult)()
         SyncLock _resultsLock
             For Each idx As Integer In lvResults.SelectedIndices
                 If idx >= 0 AndAlso idx < _results.Count Then
-                    Rv.Add(_results(idx))
+                    result.Add(_results(idx))
                 End If
             Next
         End SyncLock
-        Return Rv
+        Return result
     End Function
 
     Private Sub MiOpen_Click(sender As Object, e As EventArgs)

@@ -35,20 +35,19 @@ Public NotInheritable Class MruStore
             Dim section As String = ""
             For Each line In lines
                 If line Is Nothing Then Continue For
-                Dim trimmed As String = line
                 ' Only the two headers that Save writes switch the current section, so an entry
                 ' wrapped in brackets stays an entry. Lines before any header are ignored.
-                If trimmed = "[Names]" OrElse trimmed = "[Contents]" Then
-                    section = trimmed.Substring(1, trimmed.Length - 2)
+                If line = "[Names]" OrElse line = "[Contents]" Then
+                    section = line.Substring(1, line.Length - 2)
                     Continue For
                 End If
-                If String.IsNullOrEmpty(trimmed) Then Continue For
+                If String.IsNullOrEmpty(line) Then Continue For
                 Select Case section
                     Case "Names"
                         ' Capped at MaxItems on load even if the file holds more entries.
-                        If store.Names.Count < MaxItems Then store.Names.Add(trimmed)
+                        If store.Names.Count < MaxItems Then store.Names.Add(line)
                     Case "Contents"
-                        If store.Contents.Count < MaxItems Then store.Contents.Add(trimmed)
+                        If store.Contents.Count < MaxItems Then store.Contents.Add(line)
                 End Select
             Next
         Catch
