@@ -1,7 +1,6 @@
 Imports System.Runtime.InteropServices
 
 Partial Public Class MainForm
-    Inherits Form
 
     ' ═══════════════════════════════════════════════════════════════════════════
     '  ARCHIVIO 7z (max compressione) - richiede 7-Zip installato

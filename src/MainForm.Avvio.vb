@@ -4,11 +4,6 @@ Imports System.Collections.Concurrent
 Imports FastColoredTextBoxNS
 
 Partial Public Class MainForm
-    Inherits Form
-
-#Region "Controlli"
-
-#End Region
 
 #Region "Campi dati e stato ricerca"
 

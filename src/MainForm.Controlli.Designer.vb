@@ -1,5 +1,4 @@
 Partial Class MainForm
-    Inherits System.Windows.Forms.Form
 
     Friend WithEvents menuMain As MenuStrip
     Friend WithEvents mnuFile As ToolStripMenuItem

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Text
 
 Partial Public Class MainForm
-    Inherits Form
 
     Private Sub mnuFileExport_Click(sender As Object, e As EventArgs) Handles mnuFileExport.Click
         Dim righe As List(Of SearchResult)

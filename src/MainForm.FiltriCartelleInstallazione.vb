@@ -1,16 +1,15 @@
 Imports System.IO
 
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
 
     Private Const ChiavePromptIntegrazioneCompletato As String = "PromptIntegrazioneExplorerCompletato"
     Private Const ChiavePercorsoExeInstallato As String = "PercorsoExeInstallato"
 
     ' ===========================================================================
-    '  CONFIGURAZIONE FR - Configurazione ricerca
+    '  CONFIGURAZIONE - Configurazione ricerca
     ' ===========================================================================
 
-#Region "Configurazione FR - Configurazione ricerca"
+#Region "Configurazione - Configurazione ricerca"
 
     ' -- Dimensione --------------------------------------------------------------
 

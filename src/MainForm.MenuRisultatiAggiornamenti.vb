@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 
 Partial Public Class MainForm
-    Inherits Form
 
 #Region "Menu contestuale risultati"
 

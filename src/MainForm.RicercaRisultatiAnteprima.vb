@@ -3,7 +3,6 @@ Imports System.Threading
 Imports FastColoredTextBoxNS
 
 Partial Public Class MainForm
-    Inherits Form
 
     Private Sub StartSearch()
         Log.Write($"StartSearch: called, _isSearching={_isSearching}")

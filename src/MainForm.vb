@@ -7,8 +7,6 @@ Imports FastColoredTextBoxNS
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainForm
 
-    Inherits System.Windows.Forms.Form
-
 #Region "Controlli"
 
     Private components As System.ComponentModel.IContainer
