@@ -45,10 +45,10 @@ Public Module FileContentReader
                 End Using
             End Using
             ' Normalize line endings to LF.
-            If Not String.IsNullOrEmpty(text) AndAlso text.IndexOf(ChrW(13)) >= 0 Then
+            If Not String.IsNullOrEmpty(text) AndAlso text.IndexOf(ControlChars.Cr) >= 0 Then
                 ' CRLF must be replaced first so it becomes a single LF. Lone CRs are replaced
                 ' after that, so "a\r\nb\rc" becomes "a\nb\nc".
-                text = text.Replace(vbCrLf, vbLf).Replace(ChrW(13), ChrW(10))
+                text = text.Replace(vbCrLf, vbLf).Replace(ControlChars.Cr, ControlChars.Lf)
             End If
             Return True
         Catch ioEx As IOException

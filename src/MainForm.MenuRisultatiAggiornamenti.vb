@@ -97,7 +97,7 @@ Partial Public Class MainForm
         info.cbSize = Marshal.SizeOf(info)
         info.lpVerb = "properties"
         info.lpFile = path
-        info.nShow = 5  ' SW_SHOW
+        info.nShow = SW_SHOW
         info.fMask = SEE_MASK_INVOKEIDLIST
         info.hwnd = Me.Handle
         If Not ShellExecuteEx(info) Then

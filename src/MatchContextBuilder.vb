@@ -29,7 +29,7 @@ Public Module MatchContextBuilder
         Dim line As Integer = 1, lastLf As Integer = 0
         ' Rescans from the start for every match, so the cost grows with offset.
         For i = 0 To offset - 1
-            If text(i) = ChrW(10) Then line += 1 : lastLf = i + 1
+            If text(i) = ControlChars.Lf Then line += 1 : lastLf = i + 1
         Next
         cm.Line = line
         cm.Column = offset - lastLf + 1
@@ -41,9 +41,9 @@ Public Module MatchContextBuilder
         Dim result As New StringBuilder(s.Length)
         For Each ch In s
             Select Case ch
-                Case ChrW(9)
+                Case ControlChars.Tab
                     result.Append(" "c)
-                Case ChrW(10), ChrW(13)
+                Case ControlChars.Lf, ControlChars.Cr
                     result.Append(" "c)
                 Case Else
                     ' Any other control char is shown as ".".
