@@ -61,12 +61,12 @@ Public Module FileContentReader
     Private Function LooksBinary(buffer As Byte(), count As Integer) As Boolean
         ' Treat the sample as binary if it holds any NUL, or if more than
         ' 1/32 of its bytes are control characters that text rarely contains.
-        Dim nulls As Integer = 0, controls As Integer = 0
+        Dim controls As Integer = 0
         For i = 0 To count - 1
             Dim b = buffer(i)
             If b = 0 Then
                 ' A single NUL anywhere in the sample is enough.
-                nulls += 1 : If nulls >= 1 Then Return True
+                Return True
             ElseIf b < 9 OrElse (b > 13 AndAlso b < 32) Then
                 controls += 1
             End If

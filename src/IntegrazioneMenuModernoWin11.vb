@@ -222,10 +222,6 @@ Public Module IntegrazioneMenuModernoWin11
     Private Function CostruisciScriptInstallazione(percorsoExe As String, percorsoErrore As String) As String
         Dim exePs = EscapePs(percorsoExe)
         Dim errPs = EscapePs(percorsoErrore)
-        Dim clsid = ClsidComando
-        Dim packageName = NomePacchetto
-        Dim publisher = PublisherPacchetto
-        Dim version = VersionePacchetto
 
         Dim sb = New StringBuilder()
         sb.AppendLine("$ErrorActionPreference = 'Stop'")
@@ -234,10 +230,10 @@ Public Module IntegrazioneMenuModernoWin11
         ' Any terminating error writes its text to the error file and exits 1. The caller reads
         ' that file because the elevated process's output cannot be captured.
         sb.AppendLine("trap { $_ | Out-String | Set-Content -Path $percorsoErrore -Encoding UTF8; exit 1 }")
-        sb.AppendLine("$clsid = '" & clsid & "'")
-        sb.AppendLine("$packageName = '" & packageName & "'")
-        sb.AppendLine("$publisher = '" & EscapePs(publisher) & "'")
-        sb.AppendLine("$version = '" & version & "'")
+        sb.AppendLine("$clsid = '" & ClsidComando & "'")
+        sb.AppendLine("$packageName = '" & NomePacchetto & "'")
+        sb.AppendLine("$publisher = '" & EscapePs(PublisherPacchetto) & "'")
+        sb.AppendLine("$version = '" & VersionePacchetto & "'")
         sb.AppendLine("$cartellaApp = Split-Path -Parent $percorsoExe")
         ' This is the same folder as cartellaLavoro. The package file and the exported
         ' certificates are written here.
@@ -271,7 +267,7 @@ Public Module IntegrazioneMenuModernoWin11
         sb.AppendLine("  IgnorableNamespaces=""uap rescap desktop4 desktop5 uap10 com"">")
         ' The Publisher must equal the subject of the signing certificate, and both come from
         ' PublisherPacchetto.
-        sb.AppendLine("  <Identity Name=""" & packageName & """ ProcessorArchitecture=""x64"" Publisher=""" & EscapeXml(publisher) & """ Version=""" & version & """ />")
+        sb.AppendLine("  <Identity Name=""" & NomePacchetto & """ ProcessorArchitecture=""x64"" Publisher=""" & EscapeXml(PublisherPacchetto) & """ Version=""" & VersionePacchetto & """ />")
         sb.AppendLine("  <Properties>")
         sb.AppendLine("    <DisplayName>FileFinder Modern Menu</DisplayName>")
         sb.AppendLine("    <PublisherDisplayName>FileFinder</PublisherDisplayName>")
@@ -297,17 +293,17 @@ Public Module IntegrazioneMenuModernoWin11
         sb.AppendLine("        <desktop4:Extension Category=""windows.fileExplorerContextMenus"">")
         sb.AppendLine("          <desktop4:FileExplorerContextMenus>")
         sb.AppendLine("            <desktop5:ItemType Type=""Directory"">")
-        sb.AppendLine("              <desktop5:Verb Id=""FileFinderDirectoryVerb"" Clsid=""" & clsid & """ />")
+        sb.AppendLine("              <desktop5:Verb Id=""FileFinderDirectoryVerb"" Clsid=""" & ClsidComando & """ />")
         sb.AppendLine("            </desktop5:ItemType>")
         sb.AppendLine("            <desktop5:ItemType Type=""Drive"">")
-        sb.AppendLine("              <desktop5:Verb Id=""FileFinderDriveVerb"" Clsid=""" & clsid & """ />")
+        sb.AppendLine("              <desktop5:Verb Id=""FileFinderDriveVerb"" Clsid=""" & ClsidComando & """ />")
         sb.AppendLine("            </desktop5:ItemType>")
         sb.AppendLine("          </desktop4:FileExplorerContextMenus>")
         sb.AppendLine("        </desktop4:Extension>")
         sb.AppendLine("        <com:Extension Category=""windows.comServer"">")
         sb.AppendLine("          <com:ComServer>")
         sb.AppendLine("            <com:SurrogateServer DisplayName=""FileFinder context command"">")
-        sb.AppendLine("              <com:Class Id=""" & clsid & """ Path=""FileFinder.ModernContext.comhost.dll"" ThreadingModel=""STA"" />")
+        sb.AppendLine("              <com:Class Id=""" & ClsidComando & """ Path=""FileFinder.ModernContext.comhost.dll"" ThreadingModel=""STA"" />")
         sb.AppendLine("            </com:SurrogateServer>")
         sb.AppendLine("          </com:ComServer>")
         sb.AppendLine("        </com:Extension>")

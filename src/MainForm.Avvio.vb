@@ -283,10 +283,9 @@ Partial Public Class MainForm
             Dim cartelleFinali As New List(Of String)(cartelleCorrenti)
 
             For Each cartella As String In cartelleDaAggiungere
-                Dim daAggiungere As String = cartella
                 ' A folder already in the field, ignoring case, is not added again.
-                If Not cartelleFinali.Any(Function(esistente) esistente.Equals(daAggiungere, StringComparison.OrdinalIgnoreCase)) Then
-                    cartelleFinali.Add(daAggiungere)
+                If Not cartelleFinali.Any(Function(esistente) esistente.Equals(cartella, StringComparison.OrdinalIgnoreCase)) Then
+                    cartelleFinali.Add(cartella)
                 End If
             Next
 

@@ -305,9 +305,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub GestisciOnboardingIntegrazioneExplorer()
-        Dim eseguibileInstallatoInUtente = EsecuzioneDaInstallazioneUtente()
-
-        If Not eseguibileInstallatoInUtente Then Return
+        If Not EsecuzioneDaInstallazioneUtente() Then Return
         If AppSettings.LoadBoolean(ChiavePromptIntegrazioneCompletato, False) Then Return
 
         ' Prima scelta: integrazione contestuale sì/no/dopo.

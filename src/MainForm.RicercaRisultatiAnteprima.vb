@@ -79,7 +79,7 @@ Partial Public Class MainForm
 
         Log.Write("StartSearch: opts paths=[" & String.Join("|", opts.Paths) &
                   "] name='" & opts.FileNamePattern & "' content='" & opts.ContentPattern &
-                  "' mode=" & opts.Mode.ToString() & " recursive=" & CStr(opts.Recursive))
+                  "' mode=" & opts.Mode.ToString() & " recursive=" & opts.Recursive)
         Try
             ' The task is not awaited. The continuation only logs a faulted task, and the Catch
             ' below sees only exceptions thrown before the task is returned.

@@ -131,8 +131,7 @@ Public NotInheritable Class SearchEngine
         ' wins when both match.
         If Not includeMatcher.IsEmpty AndAlso Not includeMatcher.IsMatch(fi.Name) Then Return
         If Not excludeMatcher.IsEmpty AndAlso excludeMatcher.IsMatch(fi.Name) Then Return
-        Dim isMatch = nameMatcher.IsMatch(fi.Name)
-        If Not isMatch Then Return
+        If Not nameMatcher.IsMatch(fi.Name) Then Return
 
         Dim contentMatches As List(Of ContentMatch) = Nothing
 
@@ -256,13 +255,11 @@ Public NotInheritable Class SearchEngine
 
             ' Lazy: pull one FileInfo at a time.
             Dim fsEnum As IEnumerator(Of String) = Nothing
-            Dim enumError As Exception = Nothing
 
             Try
                 fsEnum = EnumerateFolderFiles(normalized, options.Recursive).GetEnumerator()
             Catch ex As Exception
-                enumError = ex
-                Log.Write($"SearchEngine: EnumerateFiles fallita su {normalized}: {enumError.Message}")
+                Log.Write($"SearchEngine: EnumerateFiles fallita su {normalized}: {ex.Message}")
                 Continue For
             End Try
 
