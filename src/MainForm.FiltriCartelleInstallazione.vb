@@ -2,7 +2,9 @@ Imports System.IO
 
 Partial Public Class MainForm
 
+    'Chiave di memoria usata per non riproporre il prompt di integrazione Explorer dopo la prima risposta.
     Private Const ChiavePromptIntegrazioneCompletato As String = "PromptIntegrazioneExplorerCompletato"
+    'Chiave della cache che tiene traccia dell'ultimo percorso EXE installato.
     Private Const ChiavePercorsoExeInstallato As String = "PercorsoExeInstallato"
 
     ' ===========================================================================

@@ -53,8 +53,6 @@ Partial Public Class MainForm
     'Versione applicazione attuale.
     Const VersioneApplicazione As String = "20260423.1340"
 
-    'Mappatura della versione applicazione attuale.
-
     'URL della pagina ufficiale del programma.
     Const UrlPaginaUfficiale As String = "https://www.softhouse.example/?pagina=utility/filefinder"
 
@@ -64,17 +62,7 @@ Partial Public Class MainForm
     'Endpoint remoto che restituisce la versione più recente disponibile.
     Const UrlVersioneRemota As String = "https://www.softhouse.example/pagine/utility/filefinder/versione.php"
 
-    'Chiave di memoria usata per non riproporre il prompt di integrazione Explorer dopo la prima risposta.
-
-    'Chiave della cache che tiene traccia dell'ultimo percorso EXE installato.
-
     Const ChiaveEulaAccettataVersione As String = "EulaAccettataVersione"
-
-    'Lista risultati mantenuta per preview e statistiche della sessione corrente.
-
-    'Coda concorrente alimentata dai worker e drenata periodicamente dalla UI.
-
-    'Lock minimale per accodamento/reset coerente dei risultati.
 
     'Motore attivo della ricerca corrente, se presente.
     Dim _engine As SearchEngine
@@ -100,8 +88,6 @@ Partial Public Class MainForm
     Dim _lastScanned As Long
     Dim _lastMatched As Long
     Dim _lastElapsed As TimeSpan
-
-    'Colonna di ordinamento corrente e relativo verso.
 
     'MRU dei nomi file/pattern.
     Dim _mru As MruStore
